@@ -39,6 +39,7 @@ Partial Class Service1
         '
         'Service1
         '
+        Me.CanPauseAndContinue = True
         Me.ServiceName = "Service1"
         CType(Me.EventLog1, System.ComponentModel.ISupportInitialize).EndInit()
 

@@ -1,0 +1,99 @@
+Imports System.Text.RegularExpressions
+Imports System.Threading
+
+' Helpers that the tests share: the service started under mono-service with settings of its own,
+' and the entries that Mono writes as files when MONO_EVENTLOG_TYPE is local:FOLDER.
+Public Module Ayudas
+
+    Public ReadOnly Salida As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly Raiz As String = Path.GetFullPath(Path.Combine(Salida, "..", "..", "..", ".."))
+
+    Public Function CarpetaTemporal() As String
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "superspooler-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(carpeta)
+        Return carpeta
+    End Function
+
+    Public Function PuertoLibre() As Integer
+        Dim escucha As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        escucha.Start()
+        PuertoLibre = CType(escucha.LocalEndpoint, Net.IPEndPoint).Port
+        escucha.Stop()
+    End Function
+
+    ' The messages of the log's entries, oldest first.
+    Public Function Entradas(carpetaRegistro As String) As String()
+        Dim carpeta = Path.Combine(carpetaRegistro, "SuperSpooler")
+        If Not Directory.Exists(carpeta) Then Return New String() {}
+        Return Directory.GetFiles(carpeta, "*.log").
+            OrderBy(Function(f) CInt(Path.GetFileNameWithoutExtension(f))).
+            Select(Function(f) Regex.Split(File.ReadAllText(f), "ReplacementStrings: \d+\n")(1).Trim(ChrW(0), " "c, ChrW(10))).
+            ToArray()
+    End Function
+
+    Public Sub Esperar(condicion As Func(Of Boolean), segundos As Integer)
+        Dim limite = DateTime.Now.AddSeconds(segundos)
+        While Not condicion()
+            If DateTime.Now > limite Then Throw New TimeoutException("La condición no se cumplió en " & segundos & " s")
+            Thread.Sleep(200)
+        End While
+    End Sub
+
+    ' The decimal separator of the process culture, which the padding functions use.
+    Public Function D(valor As String) As String
+        Return valor.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
+    End Function
+
+End Module
+
+' SuperSpoolerService.exe in a folder of its own, its settings changed as given, run by mono-service.
+Public Class ServicioEnMono
+    Implements IDisposable
+
+    Public ReadOnly Carpeta As String = CarpetaTemporal()
+    Public ReadOnly Registro As String = Path.Combine(Carpeta, "eventlog")
+    Public ReadOnly Proceso As Process
+    Private ReadOnly errores As New Text.StringBuilder
+
+    Public Sub New(ajustes As Dictionary(Of String, String))
+        File.Copy(Path.Combine(Salida, "SuperSpoolerService.exe"), Path.Combine(Carpeta, "SuperSpoolerService.exe"))
+        Dim config = XDocument.Load(Path.Combine(Salida, "SuperSpoolerService.exe.config"))
+        For Each ajuste In config.Descendants("setting").Where(Function(s) ajustes.ContainsKey(s.@name))
+            ajuste.<value>.Value = ajustes(ajuste.@name)
+        Next
+        config.Save(Path.Combine(Carpeta, "SuperSpoolerService.exe.config"))
+        Dim inicio As New ProcessStartInfo("mono-service", "--no-daemon -l:servicio.lock SuperSpoolerService.exe") With {
+            .WorkingDirectory = Carpeta, .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}
+        inicio.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Registro
+        inicio.EnvironmentVariables("LD_LIBRARY_PATH") = Path.Combine(Raiz, "stubs", "advapi32")
+        Proceso = Process.Start(inicio)
+        AddHandler Proceso.ErrorDataReceived, Sub(o, e)
+                                                   SyncLock errores
+                                                       errores.AppendLine(e.Data)
+                                                   End SyncLock
+                                               End Sub
+        Proceso.BeginErrorReadLine()
+    End Sub
+
+    Public ReadOnly Property ErrorEstandar As String
+        Get
+            SyncLock errores
+                Return errores.ToString()
+            End SyncLock
+        End Get
+    End Property
+
+    Public Function Entradas() As String()
+        Return Ayudas.Entradas(Registro)
+    End Function
+
+    Public Sub Senal(nombre As String)
+        Process.Start("kill", "-" & nombre & " " & Proceso.Id).WaitForExit()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not Proceso.HasExited Then Proceso.Kill()
+        Proceso.WaitForExit()
+    End Sub
+
+End Class
