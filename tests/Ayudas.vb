@@ -39,6 +39,17 @@ Public Module Ayudas
         End While
     End Sub
 
+    ' My.Settings, changed for the passes that the tests run in this process.
+    Public Sub Ajustar(nombre As String, valor As Object)
+        Dim ajustes = GetType(SuperSpoolerService.Service1).Assembly.GetType("SuperSpoolerService.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        CType(ajustes, Configuration.SettingsBase)(nombre) = valor
+    End Sub
+
+    ' An item line of the spool file, the numbers written with a point.
+    Public Function LineaDeItem(descripcion As String, codigo As String, cantidad As String, precio As String, iva As String) As String
+        Return descripcion.PadRight(40) & " " & codigo.PadRight(14) & " " & D(cantidad.PadLeft(8)) & "  " & D(precio.PadLeft(18)) & " " & D(iva.PadLeft(5))
+    End Function
+
     ' The decimal separator of the process culture, which the padding functions use.
     Public Function D(valor As String) As String
         Return valor.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
@@ -94,6 +105,41 @@ Public Class ServicioEnMono
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Proceso.HasExited Then Proceso.Kill()
         Proceso.WaitForExit()
+    End Sub
+
+End Class
+
+' The SQL Server stand-in (stubs/SqlServer) on a free port, serving a new SQLite file.
+Public Class ServidorSql
+    Implements IDisposable
+
+    Public ReadOnly Archivo As String = Path.Combine(CarpetaTemporal(), "contabilidad.db")
+    Public ReadOnly Direccion As String = "127.0.0.1," & PuertoLibre()
+    Private ReadOnly proceso As Process
+
+    Public Sub New()
+        Dim inicio As New ProcessStartInfo("mono", """" & Path.Combine(Salida, "SqlServer.exe") & """ """ & Archivo & """ " & Direccion.Split(","c)(1)) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        proceso = Process.Start(inicio)
+        Assert.StartsWith("Escuchando", proceso.StandardOutput.ReadLine())
+    End Sub
+
+    ' INSERT INTO tabla: the columns and values given in pairs.
+    Public Sub Insertar(tabla As String, ParamArray columnasYValores() As Object)
+        Using db As New SqliteConnection("Data Source=" & Archivo), cmd = db.CreateCommand()
+            db.Open()
+            Dim columnas = Enumerable.Range(0, columnasYValores.Length \ 2).Select(Function(i) CStr(columnasYValores(2 * i))).ToList()
+            cmd.CommandText = "INSERT INTO " & tabla & " (" & String.Join(", ", columnas) & ") VALUES (@" & String.Join(", @", columnas) & ")"
+            For i = 0 To columnas.Count - 1
+                cmd.Parameters.AddWithValue("@" & columnas(i), columnasYValores(2 * i + 1))
+            Next
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        proceso.Kill()
+        proceso.WaitForExit()
     End Sub
 
 End Class

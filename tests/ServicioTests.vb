@@ -27,3 +27,22 @@ Public Class ServicioTests
     End Sub
 
 End Class
+
+Public Class TemporizadorTests
+
+    ' Job 5: with Intervalo 1, a document added after the start is spooled by the next pass.
+    <Fact>
+    Public Sub UnDocumentoAgregadoTrasElInicioSaleEnLaSiguientePasada()
+        Dim spool = CarpetaTemporal()
+        Using servidor As New ServidorSql(),
+              servicio As New ServicioEnMono(New Dictionary(Of String, String) From {
+                  {"SQLServer", servidor.Direccion}, {"Intervalo", "1"}, {"RutaFiscal", spool}})
+            Esperar(Function() servicio.ErrorEstandar.Contains("dwCurrentState=4"), 60)
+            servidor.Insertar("SAFACT", "NumeroD", "T0001", "TipoFac", "A", "Monto", 10D, "NroUnicoTrans", "31")
+            Esperar(Function() File.Exists(Path.Combine(spool, "enterp.031")), 90)
+            Esperar(Function() servicio.Entradas().Contains("Factura: T0001 enviada"), 10)
+            Assert.Equal("El servicio SuperSpooler se ha iniciado", servicio.Entradas()(0))
+        End Using
+    End Sub
+
+End Class
