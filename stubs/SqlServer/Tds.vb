@@ -173,6 +173,8 @@ Public Class ConexionTds
                 mensaje = LeerMensaje(tipo)
             End While
         Catch ex As IOException
+        Catch ex As Exception
+            Console.Error.WriteLine(ex.Message)
         Finally
             If sesion IsNot Nothing Then sesion.Dispose()
             cliente.Close()
