@@ -200,7 +200,6 @@ Public Class Sesion
         End If
         If d.Contains("BIGINT") Then Return New TipoTds With {.Codigo = TipoTds.INTN, .Largo = 8}
         If d.Contains("INT") Then Return New TipoTds With {.Codigo = TipoTds.INTN, .Largo = 4}
-        If d.Contains("BIT") OrElse d.Contains("BOOL") Then Return New TipoTds With {.Codigo = TipoTds.BITN, .Largo = 1}
         Return New TipoTds With {.Codigo = TipoTds.FLTN, .Largo = 8}
     End Function
 

@@ -11,7 +11,7 @@ Public Class TipoTds
     Public Intercalacion As Byte() = {&H9, &H4, &HD0, &H0, &H34}
 
     Public Const NVARCHAR As Byte = &HE7, INTN As Byte = &H26, DECIMALN As Byte = &H6A, NUMERICN As Byte = &H6C,
-                 DATETIMN As Byte = &H6F, FLTN As Byte = &H6D, BITN As Byte = &H68
+                 DATETIMN As Byte = &H6F, FLTN As Byte = &H6D
 
     Public Shared Function Leer(r As BinaryReader) As TipoTds
         Dim tipo As New TipoTds With {.Codigo = r.ReadByte()}
@@ -19,7 +19,7 @@ Public Class TipoTds
             Case NVARCHAR
                 tipo.Largo = r.ReadUInt16()
                 tipo.Intercalacion = r.ReadBytes(5)
-            Case INTN, DATETIMN, FLTN, BITN
+            Case INTN, DATETIMN
                 tipo.Largo = r.ReadByte()
             Case DECIMALN, NUMERICN
                 tipo.Largo = r.ReadByte()
@@ -47,17 +47,6 @@ Public Class TipoTds
     End Sub
 
     Public Function LeerValor(r As BinaryReader) As Object
-        If Codigo = NVARCHAR AndAlso Largo = &HFFFF Then
-            ' PLP: total length, then chunks until one of length 0.
-            If r.ReadUInt64() = UInt64.MaxValue Then Return DBNull.Value
-            Dim bytes As New MemoryStream
-            Dim trozo = r.ReadInt32()
-            While trozo > 0
-                bytes.Write(r.ReadBytes(trozo), 0, trozo)
-                trozo = r.ReadInt32()
-            End While
-            Return Encoding.Unicode.GetString(bytes.ToArray())
-        End If
         If Codigo = NVARCHAR Then
             Dim largoValor = r.ReadUInt16()
             If largoValor = &HFFFF Then Return DBNull.Value
@@ -67,18 +56,8 @@ Public Class TipoTds
         If n = 0 Then Return DBNull.Value
         Select Case Codigo
             Case INTN
-                Select Case n
-                    Case 1 : Return CInt(r.ReadByte())
-                    Case 2 : Return CInt(r.ReadInt16())
-                    Case 4 : Return r.ReadInt32()
-                    Case Else : Return r.ReadInt64()
-                End Select
-            Case BITN
-                Return r.ReadByte() <> 0
-            Case FLTN
-                Return If(n = 4, CDbl(r.ReadSingle()), r.ReadDouble())
+                Return If(n = 4, r.ReadInt32(), r.ReadInt64())
             Case DATETIMN
-                If n = 4 Then Return New DateTime(1900, 1, 1).AddDays(r.ReadUInt16()).AddMinutes(r.ReadUInt16())
                 Return New DateTime(1900, 1, 1).AddDays(r.ReadInt32()).AddMilliseconds(Math.Round(r.ReadUInt32() / 0.3))
             Case Else
                 Dim positivo = r.ReadByte() = 1
@@ -110,14 +89,7 @@ Public Class TipoTds
                 Select Case Codigo
                     Case INTN
                         Dim entero = Convert.ToInt64(valor, cultura)
-                        Select Case Largo
-                            Case 1 : w.Write(CByte(entero))
-                            Case 2 : w.Write(CShort(entero))
-                            Case 4 : w.Write(CInt(entero))
-                            Case Else : w.Write(entero)
-                        End Select
-                    Case BITN
-                        w.Write(CByte(If(Convert.ToBoolean(valor, cultura), 1, 0)))
+                        If Largo = 4 Then w.Write(CInt(entero)) Else w.Write(entero)
                     Case FLTN
                         If Largo = 4 Then w.Write(Convert.ToSingle(valor, cultura)) Else w.Write(Convert.ToDouble(valor, cultura))
                     Case DATETIMN
