@@ -122,13 +122,17 @@ Public Class Sesion
     End Function
 
     Private Sub Asignar(nombre As String, valor As Object)
-        If Not variables.ContainsKey(nombre) Then Throw New InvalidOperationException("Must declare the scalar variable """ & nombre & """.")
+        Declarada(nombre)
         Dim tipo = tipos(nombre)
         If tipo.Codigo = TipoTds.NVARCHAR AndAlso tipo.Largo <> &HFFFF AndAlso Not IsDBNull(valor) Then
             Dim texto = Convert.ToString(valor, Globalization.CultureInfo.InvariantCulture)
             valor = texto.Substring(0, Math.Min(texto.Length, tipo.Largo \ 2))
         End If
         variables(nombre) = valor
+    End Sub
+
+    Private Sub Declarada(nombre As String)
+        If Not variables.ContainsKey(nombre) Then Throw New InvalidOperationException("Must declare the scalar variable """ & nombre & """.")
     End Sub
 
     ' SELECT @a = x, @b = y FROM ...: the values of the last row; no row leaves the variables as
@@ -209,7 +213,7 @@ Public Class Sesion
         Dim cmd = db.CreateCommand()
         cmd.CommandText = Traducir(s, usadas)
         For Each nombre In usadas
-            If Not variables.ContainsKey(nombre) Then Throw New InvalidOperationException("Must declare the scalar variable """ & nombre & """.")
+            Declarada(nombre)
             cmd.Parameters.AddWithValue("@" & nombre.Substring(1).ToLowerInvariant(), variables(nombre))
         Next
         Return cmd

@@ -91,7 +91,7 @@ Public Class TipoTds
                         Dim entero = Convert.ToInt64(valor, cultura)
                         If Largo = 4 Then w.Write(CInt(entero)) Else w.Write(entero)
                     Case FLTN
-                        If Largo = 4 Then w.Write(Convert.ToSingle(valor, cultura)) Else w.Write(Convert.ToDouble(valor, cultura))
+                        w.Write(Convert.ToDouble(valor, cultura))
                     Case DATETIMN
                         Dim fecha = Convert.ToDateTime(valor, cultura)
                         w.Write((fecha.Date - New DateTime(1900, 1, 1)).Days)
