@@ -37,19 +37,19 @@ Partial Public Class Service1
     <StructLayout(LayoutKind.Sequential)>
     Public Structure ServiceStatus
         ' The type of service   
-        Public dwServiceType As Long
+        Public dwServiceType As Integer
         ' The current state of the service.  
         Public dwCurrentState As ServiceState
         ' The control codes the service accepts and processes in its handler function (Handler).  
-        Public dwControlsAccepted As Long
+        Public dwControlsAccepted As Integer
         ' The error code the service uses to report an error that occurs when it is starting or stopping.  
-        Public dwWin32ExitCode As Long
+        Public dwWin32ExitCode As Integer
         ' The service-specific error code that the service returns when an error occurs while the service is starting or stopping.   
-        Public dwServiceSpecificExitCode As Long
+        Public dwServiceSpecificExitCode As Integer
         ' The check-point value the service increments periodically to report its progress during a lengthy operation.  
-        Public dwCheckPoint As Long
+        Public dwCheckPoint As Integer
         ' The estimated time required for a pending operation, in milliseconds.   
-        Public dwWaitHint As Long
+        Public dwWaitHint As Integer
     End Structure
 
     ''' <summary>
@@ -74,9 +74,10 @@ Partial Public Class Service1
         Dim eventTimer As New System.Timers.Timer
         ' Intervalo is in minutes. For example, 5 gives 300000 milliseconds.
         eventTimer.Interval = Convert.ToDouble(My.Settings.Intervalo * 60000)
-        ' Elapsed is raised on a thread-pool thread, and AutoReset defaults to True. A pass longer
-        ' than the interval therefore overlaps the next one, and both passes use the Conexion
-        ' field.
+        ' Elapsed is raised on a thread-pool thread. AutoReset is off and OnTimer starts the timer
+        ' again when its pass ends, so a pass longer than the interval never overlaps the next one
+        ' on the Conexion field.
+        eventTimer.AutoReset = False
         AddHandler eventTimer.Elapsed, AddressOf OnTimer
         eventTimer.Start()
 
@@ -124,7 +125,11 @@ Partial Public Class Service1
     ''' Each tick runs a full pass, reconnecting and rereading all pending documents.
     ''' </summary>
     Private Sub OnTimer(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        GenerarFacturas()
+        Try
+            GenerarFacturas()
+        Finally
+            CType(sender, System.Timers.Timer).Start()
+        End Try
     End Sub
 
     Protected Overrides Sub OnContinue()
@@ -367,6 +372,7 @@ Partial Public Class Service1
     Public Sub GenerarFacturas()
         Dim numerod As String
         Dim strConexion As String
+        Dim archivosEscritos As New List(Of String)
 
         ' The connection string is built from the settings by concatenation, using SQL Server
         ' authentication with user and password.
@@ -387,21 +393,25 @@ Partial Public Class Service1
 
                 Dim ITEMDOC As DataTable
                 ITEMDOC = Me.ObtenerItems(numerod, "A")
+                ' A document whose header or items could not be read stays pending for a later
+                ' pass.
+                If DOCHDR Is Nothing OrElse ITEMDOC Is Nothing Then Continue For
                 Dim descpor As Decimal
-                ' Descto1 / Monto gives a fraction, not a percentage. For example, Descto1 15.00
-                ' and Monto 300.00 give 0.05, which is passed on as desc1Per. If Monto is 0, the
-                ' Decimal division throws DivideByZeroException. GenerarFacturas has no handler
-                ' for it, so the pass ends at that document.
-                descpor = DOCHDR.Descto1 / DOCHDR.Monto
+                ' Descto1 as a percentage of Monto. For example, Descto1 15.00 and Monto 300.00
+                ' give 5, which is passed on as desc1Per. A Monto of 0 gives 0.
+                descpor = If(DOCHDR.Monto = 0, 0, DOCHDR.Descto1 * 100 / DOCHDR.Monto)
                 Dim litFiscalFile As String
                 ' The spool file extension is "0" followed by the first two characters of
                 ' NroUnicoTrans. For example, "12345" gives "012", so the file is enterp.012. An
-                ' empty NroUnicoTrans gives just "0". Documents that share the same first two
-                ' characters write to the same file name.
+                ' empty NroUnicoTrans gives just "0". Only the first document of a pass is written
+                ' under each file name; the others that share it stay pending for a later pass.
                 litFiscalFile = "0" & Left(DOCHDR.NroUnicoTrans, 2)
+                If archivosEscritos.Contains(litFiscalFile) Then Continue For
+                archivosEscritos.Add(litFiscalFile)
 
-                EscribirTXTFiscal(My.Settings.RutaFiscal, litFiscalFile, numerod, DOCHDR.Descrip, DOCHDR.Direc1, DOCHDR.Direc2, DOCHDR.Telef, DOCHDR.ID3, ITEMDOC, DOCHDR.MtoTotal, DOCHDR.Monto, DOCHDR.CancelT, DOCHDR.Credito, DOCHDR.CodUbic, DOCHDR.CodUsua, DOCHDR.CodVend, DOCHDR.OrdenC, DOCHDR.Notas1, DOCHDR.Notas2, DOCHDR.Notas3, descpor, DOCHDR.Descto1, DOCHDR.MtoTax, "A", DOCHDR.NumeroR)
-                EventLog1.WriteEntry("Factura: " & numerod & " enviada")
+                If EscribirTXTFiscal(My.Settings.RutaFiscal, litFiscalFile, numerod, DOCHDR.Descrip, DOCHDR.Direc1, DOCHDR.Direc2, DOCHDR.Telef, DOCHDR.ID3, ITEMDOC, DOCHDR.MtoTotal, DOCHDR.Monto, DOCHDR.CancelT, DOCHDR.Credito, DOCHDR.CodUbic, DOCHDR.CodUsua, DOCHDR.CodVend, DOCHDR.OrdenC, DOCHDR.Notas1, DOCHDR.Notas2, DOCHDR.Notas3, descpor, DOCHDR.Descto1, DOCHDR.MtoTax, "A", DOCHDR.NumeroR) = 1 Then
+                    EventLog1.WriteEntry("Factura: " & numerod & " enviada")
+                End If
             Next
             Dim dt2 As DataTable
             dt2 = ObtenerDevolucionesSinImprimir()
@@ -413,15 +423,19 @@ Partial Public Class Service1
 
                 Dim ITEMDOC As DataTable
                 ITEMDOC = Me.ObtenerItems(numerod, "B")
+                If DOCHDR Is Nothing OrElse ITEMDOC Is Nothing Then Continue For
                 Dim descpor As Decimal
-                ' Same ratio and zero-Monto behaviour as for invoices above.
-                descpor = DOCHDR.Descto1 / DOCHDR.Monto
+                ' Same percentage and zero-Monto rule as for invoices above.
+                descpor = If(DOCHDR.Monto = 0, 0, DOCHDR.Descto1 * 100 / DOCHDR.Monto)
                 Dim litFiscalFile As String
                 ' Same extension rule as for invoices, so an invoice and a return with the same
-                ' NroUnicoTrans prefix target the same file.
+                ' NroUnicoTrans prefix target the same file, and only the first is written.
                 litFiscalFile = "0" & Left(DOCHDR.NroUnicoTrans, 2)
-                EscribirTXTFiscal(My.Settings.RutaFiscal, litFiscalFile, numerod, DOCHDR.Descrip, DOCHDR.Direc1, DOCHDR.Direc2, DOCHDR.Telef, DOCHDR.ID3, ITEMDOC, DOCHDR.MtoTotal, DOCHDR.Monto, DOCHDR.CancelT, DOCHDR.Credito, DOCHDR.CodUbic, DOCHDR.CodUsua, DOCHDR.CodVend, DOCHDR.OrdenC, DOCHDR.Notas1, DOCHDR.Notas2, DOCHDR.Notas3, descpor, DOCHDR.Descto1, DOCHDR.MtoTax, "B", DOCHDR.NumeroR)
-                EventLog1.WriteEntry("Devolución: " & numerod & " enviada")
+                If archivosEscritos.Contains(litFiscalFile) Then Continue For
+                archivosEscritos.Add(litFiscalFile)
+                If EscribirTXTFiscal(My.Settings.RutaFiscal, litFiscalFile, numerod, DOCHDR.Descrip, DOCHDR.Direc1, DOCHDR.Direc2, DOCHDR.Telef, DOCHDR.ID3, ITEMDOC, DOCHDR.MtoTotal, DOCHDR.Monto, DOCHDR.CancelT, DOCHDR.Credito, DOCHDR.CodUbic, DOCHDR.CodUsua, DOCHDR.CodVend, DOCHDR.OrdenC, DOCHDR.Notas1, DOCHDR.Notas2, DOCHDR.Notas3, descpor, DOCHDR.Descto1, DOCHDR.MtoTax, "B", DOCHDR.NumeroR) = 1 Then
+                    EventLog1.WriteEntry("Devolución: " & numerod & " enviada")
+                End If
             Next
         End If
     End Sub
@@ -545,7 +559,7 @@ Partial Public Class Service1
             adapter.Fill(instancia)
             Return instancia
         Catch ex As Exception
-            Return Nothing
+            Return New DataTable
         End Try
     End Function
     '10) Obtener Facturas de SAFACT que no han sido enviadas a impresora fiscal
@@ -562,7 +576,7 @@ Partial Public Class Service1
             adapter.Fill(instancia)
             Return instancia
         Catch ex As Exception
-            Return Nothing
+            Return New DataTable
         End Try
     End Function
     '10) Obtener Devoluciones de SAFACT que no han sido enviadas a impresora fiscal
@@ -639,12 +653,13 @@ Partial Public Class Service1
     End Function
 
     ''' <summary>
-    ''' Returns 1 when the connection opened and 0 otherwise. Each call replaces the Conexion field
-    ''' with a new connection object.
+    ''' Returns 1 when the connection opened and 0 otherwise. Each call closes the previous pass's
+    ''' connection and replaces the Conexion field with a new connection object.
     ''' </summary>
     Public Function conectar(ByVal CadenaConex As String) As Integer
         Dim status As Integer
         status = 0
+        If Conexion IsNot Nothing Then Conexion.Close()
         Conexion = New SqlClient.SqlConnection(CadenaConex)
         Dim seguir As Boolean = True
         ' The loop body runs once either way: success clears seguir, and any failure leaves
@@ -1136,11 +1151,11 @@ Partial Public Class Service1
 
 
         Catch ex As SqlClient.SqlException
-
+            ' When the batch fails, no header is returned, and GenerarFacturas leaves the document
+            ' pending.
+            Return Nothing
         End Try
 
-        ' After a SqlException the object comes back partly filled or empty. String properties not
-        ' yet set are Nothing and numeric properties are 0.
         Return DOCUMENTO
 
     End Function

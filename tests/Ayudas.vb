@@ -137,6 +137,14 @@ Public Class ServidorSql
         End Using
     End Sub
 
+    Public Sub Ejecutar(sentencia As String)
+        Using db As New SqliteConnection("Data Source=" & Archivo), cmd = db.CreateCommand()
+            db.Open()
+            cmd.CommandText = sentencia
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         proceso.Kill()
         proceso.WaitForExit()

@@ -2,8 +2,9 @@
 Public Class PasadaTests
 
     ' One pass with the settings pointed at the stand-in; returns the spool folder and the log.
-    Private Shared Function Pasada(servidor As ServidorSql) As (Spool As String, Registro As String)
-        Dim spool = CarpetaTemporal(), registro = CarpetaTemporal()
+    Private Shared Function Pasada(servidor As ServidorSql, Optional spool As String = Nothing) As (Spool As String, Registro As String)
+        Dim registro = CarpetaTemporal()
+        spool = If(spool, CarpetaTemporal())
         Ajustar("SQLServer", servidor.Direccion)
         Ajustar("RutaFiscal", spool)
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & registro)
@@ -54,7 +55,7 @@ Public Class PasadaTests
                 "NOTA2             SEGUNDA",
                 "NOTA3             ",
                 "SIN USO",
-                "Descuento1              " & D(" 0.05") & " (%) " & D("10.00".PadLeft(9)) & " " & D("20.50".PadLeft(10)) & "        0,00"}
+                "Descuento1              " & D(" 5.00") & " (%) " & D("10.00".PadLeft(9)) & " " & D("20.50".PadLeft(10)) & "        0,00"}
             Assert.Equal(esperado, File.ReadAllLines(Path.Combine(resultado.Spool, "enterp.045")))
             ' F0002 has NUMEROF set: it was sent already, so it is neither spooled nor logged.
             Assert.Equal({"enterp.045"}, Directory.GetFiles(resultado.Spool).Select(Function(f) Path.GetFileName(f)))
@@ -75,6 +76,57 @@ Public Class PasadaTests
             Assert.Equal(LineaDeItem("HARINA", "E1", "1.000", "50.00", "0.00"), lineas(9))
             Assert.Equal("FACTDEVOL         F0001", lineas(18))
             Assert.Equal({"Devolución: D0007 enviada"}, Entradas(resultado.Registro))
+        End Using
+    End Sub
+
+    ' Two pending invoices whose spool files share a name: the first is written, the second waits
+    ' for a later pass. A Monto of 0 gives a discount rate of 0.
+    <Fact>
+    Public Sub UnArchivoDeSpoolLlevaUnSoloDocumentoPorPasada()
+        Using servidor As New ServidorSql()
+            servidor.Insertar("SAFACT", "NumeroD", "F0001", "TipoFac", "A", "Monto", 0D, "Descto1", 5D, "NroUnicoTrans", "1201")
+            servidor.Insertar("SAFACT", "NumeroD", "F0002", "TipoFac", "A", "Monto", 10D, "NroUnicoTrans", "1202")
+
+            Dim resultado = Pasada(servidor)
+
+            Dim lineas = File.ReadAllLines(Path.Combine(resultado.Spool, "enterp.012"))
+            Assert.Equal("FACTURA    F0001      ", lineas(2))
+            Assert.StartsWith("Descuento1              " & D(" 0.00") & " (%) ", lineas.Last())
+            Assert.Equal({"Factura: F0001 enviada"}, Entradas(resultado.Registro))
+        End Using
+    End Sub
+
+    ' A document that the pass can't read or write is neither spooled nor logged as sent: the
+    ' folder is missing, or the list (SAFACT), the header (SAACXC) or the items (SATAXPRD) query fails.
+    <Theory>
+    <InlineData("")>
+    <InlineData("SAFACT")>
+    <InlineData("SAACXC")>
+    <InlineData("SATAXPRD")>
+    Public Sub UnDocumentoQueNoSePuedeLeerNiEscribirNoSeDaPorEnviado(tablaQueFalta As String)
+        Using servidor As New ServidorSql()
+            servidor.Insertar("SAFACT", "NumeroD", "F0001", "TipoFac", "A", "Monto", 10D, "NroUnicoTrans", "1201")
+            servidor.Insertar("SAITEMFAC", "NumeroD", "F0001", "TipoFac", "A", "CodItem", "P1", "Descrip1", "TORNILLO", "Cantidad", 1D, "Precio", 10D, "EsExento", 0, "EsServ", 0, "NroLineaC", 0)
+            Dim spool = CarpetaTemporal()
+            If tablaQueFalta = "" Then spool = Path.Combine(spool, "no-existe") Else servidor.Ejecutar("DROP TABLE " & tablaQueFalta)
+
+            Dim resultado = Pasada(servidor, spool)
+
+            Assert.False(File.Exists(Path.Combine(spool, "enterp.012")))
+            Assert.Empty(Entradas(resultado.Registro))
+        End Using
+    End Sub
+
+    ' A new connection closes the one the previous pass opened.
+    <Fact>
+    Public Sub ConectarCierraLaConexionAnterior()
+        Using servidor As New ServidorSql()
+            Dim servicio As New SuperSpoolerService.Service1
+            Dim cadena = "Data Source=" & servidor.Direccion & ";Initial Catalog=SUPERSPOOLER;user=sa;password=x"
+            Assert.Equal(1, servicio.conectar(cadena))
+            Dim anterior = servicio.Conexion
+            Assert.Equal(1, servicio.conectar(cadena))
+            Assert.Equal(ConnectionState.Closed, anterior.State)
         End Using
     End Sub
 

@@ -7,22 +7,21 @@
 #include <stdint.h>
 #include <stdio.h>
 
-/* The layout in which Service1.ServiceStatus is marshalled: Long fields are 64 bits,
-   the ServiceState enum is 32 bits. */
+/* Win32's SERVICE_STATUS: seven DWORDs, 32 bits each. */
 struct ServiceStatus {
-    int64_t dwServiceType;
-    int32_t dwCurrentState;
-    int64_t dwControlsAccepted;
-    int64_t dwWin32ExitCode;
-    int64_t dwServiceSpecificExitCode;
-    int64_t dwCheckPoint;
-    int64_t dwWaitHint;
+    uint32_t dwServiceType;
+    uint32_t dwCurrentState;
+    uint32_t dwControlsAccepted;
+    uint32_t dwWin32ExitCode;
+    uint32_t dwServiceSpecificExitCode;
+    uint32_t dwCheckPoint;
+    uint32_t dwWaitHint;
 };
 
 int SetServiceStatus(void *handle, struct ServiceStatus *status)
 {
     (void)handle;
-    fprintf(stderr, "SetServiceStatus: dwCurrentState=%d\n", status->dwCurrentState);
+    fprintf(stderr, "SetServiceStatus: dwCurrentState=%u\n", status->dwCurrentState);
     fflush(stderr);
     return 1;
 }
