@@ -544,7 +544,7 @@ Partial Public Class Service1
         Return status
     End Function
 
-    '10) Obtener Facturas de SAFACT que no han sido enviadas a impresora fiscal
+    ' Obtener Facturas de SAFACT que no han sido enviadas a impresora fiscal
     Private Function ObtenerFacturasSinImprimir() As DataTable
         Try
             Dim consulta As String
@@ -562,9 +562,8 @@ Partial Public Class Service1
             Return New DataTable
         End Try
     End Function
-    '10) Obtener Facturas de SAFACT que no han sido enviadas a impresora fiscal
 
-    '10) Obtener Devoluciones de SAFACT que no han sido enviadas a impresora fiscal
+    ' Obtener Devoluciones de SAFACT que no han sido enviadas a impresora fiscal
     Private Function ObtenerDevolucionesSinImprimir() As DataTable
         Try
             Dim consulta As String
@@ -579,9 +578,8 @@ Partial Public Class Service1
             Return New DataTable
         End Try
     End Function
-    '10) Obtener Devoluciones de SAFACT que no han sido enviadas a impresora fiscal
 
-    '11) Obtener Items de las Facturas/Devoluciones que no han sido enviadas a impresora fiscal
+    ' Obtener Items de las Facturas/Devoluciones que no han sido enviadas a impresora fiscal
     Private Function ObtenerItems(ByVal numerod As String, ByVal tipoFac As String) As DataTable
         Try
             Dim consulta As String
@@ -606,7 +604,6 @@ Partial Public Class Service1
             Return Nothing
         End Try
     End Function
-    '11) Obtener Items de las Facturas/Devoluciones que no han sido enviadas a impresora fiscal
 
     Public Function RellenarDecimales(ByVal enteros As Integer, ByVal valor As Decimal, ByVal relleno As String) As String
         Dim cadena = ""
