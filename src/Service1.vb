@@ -59,8 +59,8 @@ Partial Public Class Service1
     Public Declare Auto Function SetServiceStatus Lib "advapi32.dll" (ByVal handle As IntPtr, ByRef serviceStatus As ServiceStatus) As Boolean
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        Dim estadoServicio As New SuperSpoolerService.Service1.ServiceStatus
-        estadoServicio.dwCurrentState = SuperSpoolerService.Service1.ServiceState.SERVICE_START_PENDING
+        Dim estadoServicio As New ServiceStatus
+        estadoServicio.dwCurrentState = ServiceState.SERVICE_START_PENDING
         estadoServicio.dwWaitHint = 30000
         ' The service reports START_PENDING with a 30000 ms hint so the service control manager
         ' waits while the first pass runs.
@@ -73,7 +73,7 @@ Partial Public Class Service1
         GenerarFacturas()
         Dim eventTimer As New System.Timers.Timer
         ' Intervalo is in minutes. For example, 5 gives 300000 milliseconds.
-        eventTimer.Interval = Convert.ToDouble(My.Settings.Intervalo * 60000)
+        eventTimer.Interval = My.Settings.Intervalo * 60000
         ' Elapsed is raised on a thread-pool thread. AutoReset is off and OnTimer starts the timer
         ' again when its pass ends, so a pass longer than the interval never overlaps the next one
         ' on the Conexion field.
@@ -81,20 +81,20 @@ Partial Public Class Service1
         AddHandler eventTimer.Elapsed, AddressOf OnTimer
         eventTimer.Start()
 
-        estadoServicio.dwCurrentState = SuperSpoolerService.Service1.ServiceState.SERVICE_RUNNING
+        estadoServicio.dwCurrentState = ServiceState.SERVICE_RUNNING
         SetServiceStatus(Me.ServiceHandle, estadoServicio)
 
     End Sub
 
     Protected Overrides Sub OnStop()
-        Dim estadoServicio As New SuperSpoolerService.Service1.ServiceStatus
-        estadoServicio.dwCurrentState = SuperSpoolerService.Service1.ServiceState.SERVICE_STOP_PENDING
+        Dim estadoServicio As New ServiceStatus
+        estadoServicio.dwCurrentState = ServiceState.SERVICE_STOP_PENDING
         ' The stop sequence reports STOP_PENDING with a 100000 ms hint, then STOPPED right away.
         estadoServicio.dwWaitHint = 100000
         SetServiceStatus(Me.ServiceHandle, estadoServicio)
 
         ' Actualiza el estado del servicio 
-        estadoServicio.dwCurrentState = SuperSpoolerService.Service1.ServiceState.SERVICE_STOPPED
+        estadoServicio.dwCurrentState = ServiceState.SERVICE_STOPPED
         SetServiceStatus(Me.ServiceHandle, estadoServicio)
         EventLog1.WriteEntry("El servicio SuperSpooler se ha detenido.")
 
@@ -376,19 +376,19 @@ Partial Public Class Service1
 
         ' The connection string is built from the settings by concatenation, using SQL Server
         ' authentication with user and password.
-        strConexion = "Data Source=" + My.Settings.SQLServer.ToString + ";Initial Catalog=" + My.Settings.SQLDB + ";user=" + My.Settings.SQLUser.ToString + ";password=" + My.Settings.SQLPwd.ToString
+        strConexion = "Data Source=" + My.Settings.SQLServer + ";Initial Catalog=" + My.Settings.SQLDB + ";user=" + My.Settings.SQLUser + ";password=" + My.Settings.SQLPwd
         Dim retorno As Integer
         retorno = conectar(strConexion)
         If retorno = 0 Then
             ' The logged text repeats the connection values but leaves out the password.
-            EventLog1.WriteEntry("Error al intentar conectar con la Base de Datos. Data Source=" + My.Settings.SQLServer.ToString + ";Initial Catalog=" + My.Settings.SQLDB + ";user=" + My.Settings.SQLUser.ToString)
+            EventLog1.WriteEntry("Error al intentar conectar con la Base de Datos. Data Source=" + My.Settings.SQLServer + ";Initial Catalog=" + My.Settings.SQLDB + ";user=" + My.Settings.SQLUser)
         Else
             Dim dt As DataTable
             dt = ObtenerFacturasSinImprimir()
             For Each row As DataRow In dt.Rows
                 numerod = row("numerod")
 
-                Dim DOCHDR As New DocumentoVenta
+                Dim DOCHDR As DocumentoVenta
                 DOCHDR = DatosCabeceraVenta(numerod, "A", Me.Conexion)
 
                 Dim ITEMDOC As DataTable
@@ -418,7 +418,7 @@ Partial Public Class Service1
             For Each row As DataRow In dt2.Rows
                 numerod = row("numerod")
 
-                Dim DOCHDR As New DocumentoVenta
+                Dim DOCHDR As DocumentoVenta
                 DOCHDR = DatosCabeceraVenta(numerod, "B", Me.Conexion)
 
                 Dim ITEMDOC As DataTable
@@ -450,10 +450,9 @@ Partial Public Class Service1
 
         Dim status As Integer
         status = 0
-        Dim directorio As String = rutafiscal
         Dim namefile As String = "enterp." & extension
         Dim ruta As String
-        ruta = Path.Combine(directorio, namefile)
+        ruta = Path.Combine(rutafiscal, namefile)
 
         Dim Text As String = ""
         ' Any exception inside the Using is caught below and the writer is closed. The file keeps
@@ -535,7 +534,6 @@ Partial Public Class Service1
                 ' Wider values push the trailing "0,00" to the right.
                 Text = "Descuento1              " + RellenarDecimales(2, desc1Per, " ") + " (%) " + RellenarDecimales(6, descto1, " ") + " " + RellenarDecimales(7, MtoTax, " ") + "        0,00"
                 sw.WriteLine(Text)
-                status = 1
             End Using
             status = 1
         Catch ex As Exception
@@ -606,7 +604,6 @@ Partial Public Class Service1
     End Function
 
     Public Function RellenarDecimales(ByVal enteros As Integer, ByVal valor As Decimal, ByVal relleno As String) As String
-        Dim cadena = ""
         ' ToString("0.00") rounds to two places and uses the process's current culture. The
         ' decimal separator therefore follows the service account's regional settings.
         Dim valorStr As String = valor.ToString("0.00")
@@ -619,11 +616,9 @@ Partial Public Class Service1
         For i = longitudRelleno To (enteros - 1)
             relleno2 = relleno2 & relleno
         Next
-        cadena = relleno2 & valorStr
-        Return cadena
+        Return relleno2 & valorStr
     End Function
     Public Function Rellenar3Decimales(ByVal enteros As Integer, ByVal valor As Decimal, ByVal relleno As String) As String
-        Dim cadena = ""
         ' Three decimals are kept here, with the same culture rule as RellenarDecimales.
         Dim valorStr As String = valor.ToString("0.000")
         Dim relleno2 = ""
@@ -632,11 +627,9 @@ Partial Public Class Service1
         For i = longitudRelleno To (enteros - 1)
             relleno2 = relleno2 & relleno
         Next
-        cadena = relleno2 & valorStr
-        Return cadena
+        Return relleno2 & valorStr
     End Function
     Public Function RellenarStringDer(ByVal largoRequerido As Integer, ByVal valor As String, ByVal relleno As String) As String
-        Dim cadena = ""
         ' Len(Nothing) is 0 in Visual Basic, so a Nothing value yields only padding.
         Dim longitudValor As Integer = Len(valor)
         Dim relleno2 = ""
@@ -645,8 +638,7 @@ Partial Public Class Service1
         For i = longitudValor To (largoRequerido - 1)
             relleno2 = relleno2 & relleno
         Next
-        cadena = valor & relleno2
-        Return cadena
+        Return valor & relleno2
     End Function
 
     ''' <summary>
@@ -1089,9 +1081,9 @@ Partial Public Class Service1
 
             Try
                 ' A NULL OFechaE falls back to the document's own FechaE.
-                DOCUMENTO.OFechaE = CDate(cmd.Parameters("@OFechaE").Value)
+                DOCUMENTO.OFechaE = cmd.Parameters("@OFechaE").Value
             Catch ex As Exception
-                DOCUMENTO.OFechaE = CDate(cmd.Parameters("@FechaE").Value)
+                DOCUMENTO.OFechaE = cmd.Parameters("@FechaE").Value
             End Try
 
             Try
@@ -1132,7 +1124,7 @@ Partial Public Class Service1
                 ' A NULL FechaIGTF falls back to FechaE, like OFechaE above.
                 DOCUMENTO.FechaIGTF = cmd.Parameters("@FechaIGTF").Value
             Catch ex As Exception
-                DOCUMENTO.FechaIGTF = CDate(cmd.Parameters("@FechaE").Value)
+                DOCUMENTO.FechaIGTF = cmd.Parameters("@FechaE").Value
             End Try
 
             DOCUMENTO.ImpuestoD = cmd.Parameters("@ImpuestoD").Value
