@@ -21,13 +21,16 @@ Public Module Ayudas
         escucha.Stop()
     End Function
 
-    ' The messages of the log's entries, oldest first.
+    ' The messages of the log's entries, oldest first; a file that Mono has created but not yet
+    ' written is left out.
     Public Function Entradas(carpetaRegistro As String) As String()
         Dim carpeta = Path.Combine(carpetaRegistro, "SuperSpooler")
         If Not Directory.Exists(carpeta) Then Return New String() {}
         Return Directory.GetFiles(carpeta, "*.log").
             OrderBy(Function(f) CInt(Path.GetFileNameWithoutExtension(f))).
-            Select(Function(f) Regex.Split(File.ReadAllText(f), "ReplacementStrings: \d+\n")(1).Trim(ChrW(0), " "c, ChrW(10))).
+            Select(Function(f) Regex.Split(File.ReadAllText(f), "ReplacementStrings: \d+\n")).
+            Where(Function(partes) partes.Length > 1).
+            Select(Function(partes) partes(1).Trim(ChrW(0), " "c, ChrW(10))).
             ToArray()
     End Function
 
