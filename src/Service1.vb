@@ -383,9 +383,9 @@ Partial Public Class Service1
             ' The logged text repeats the connection values but leaves out the password.
             EventLog1.WriteEntry("Error al intentar conectar con la Base de Datos. Data Source=" + My.Settings.SQLServer + ";Initial Catalog=" + My.Settings.SQLDB + ";user=" + My.Settings.SQLUser)
         Else
-            Dim dt As DataTable
-            dt = ObtenerFacturasSinImprimir()
-            For Each row As DataRow In dt.Rows
+            Dim facturas As DataTable
+            facturas = ObtenerFacturasSinImprimir()
+            For Each row As DataRow In facturas.Rows
                 numerod = row("numerod")
 
                 Dim DOCHDR As DocumentoVenta
@@ -400,22 +400,22 @@ Partial Public Class Service1
                 ' Descto1 as a percentage of Monto. For example, Descto1 15.00 and Monto 300.00
                 ' give 5, which is passed on as desc1Per. A Monto of 0 gives 0.
                 descpor = If(DOCHDR.Monto = 0, 0, DOCHDR.Descto1 * 100 / DOCHDR.Monto)
-                Dim litFiscalFile As String
+                Dim extension As String
                 ' The spool file extension is "0" followed by the first two characters of
                 ' NroUnicoTrans. For example, "12345" gives "012", so the file is enterp.012. An
                 ' empty NroUnicoTrans gives just "0". Only the first document of a pass is written
                 ' under each file name; the others that share it stay pending for a later pass.
-                litFiscalFile = "0" & Left(DOCHDR.NroUnicoTrans, 2)
-                If archivosEscritos.Contains(litFiscalFile) Then Continue For
-                archivosEscritos.Add(litFiscalFile)
+                extension = "0" & Left(DOCHDR.NroUnicoTrans, 2)
+                If archivosEscritos.Contains(extension) Then Continue For
+                archivosEscritos.Add(extension)
 
-                If EscribirTXTFiscal(My.Settings.RutaFiscal, litFiscalFile, numerod, DOCHDR.Descrip, DOCHDR.Direc1, DOCHDR.Direc2, DOCHDR.Telef, DOCHDR.ID3, ITEMDOC, DOCHDR.MtoTotal, DOCHDR.Monto, DOCHDR.CancelT, DOCHDR.Credito, DOCHDR.CodUbic, DOCHDR.CodUsua, DOCHDR.CodVend, DOCHDR.OrdenC, DOCHDR.Notas1, DOCHDR.Notas2, DOCHDR.Notas3, descpor, DOCHDR.Descto1, DOCHDR.MtoTax, "A", DOCHDR.NumeroR) = 1 Then
+                If EscribirTXTFiscal(My.Settings.RutaFiscal, extension, numerod, DOCHDR.Descrip, DOCHDR.Direc1, DOCHDR.Direc2, DOCHDR.Telef, DOCHDR.ID3, ITEMDOC, DOCHDR.MtoTotal, DOCHDR.Monto, DOCHDR.CancelT, DOCHDR.Credito, DOCHDR.CodUbic, DOCHDR.CodUsua, DOCHDR.CodVend, DOCHDR.OrdenC, DOCHDR.Notas1, DOCHDR.Notas2, DOCHDR.Notas3, descpor, DOCHDR.Descto1, DOCHDR.MtoTax, "A", DOCHDR.NumeroR) = 1 Then
                     EventLog1.WriteEntry("Factura: " & numerod & " enviada")
                 End If
             Next
-            Dim dt2 As DataTable
-            dt2 = ObtenerDevolucionesSinImprimir()
-            For Each row As DataRow In dt2.Rows
+            Dim devoluciones As DataTable
+            devoluciones = ObtenerDevolucionesSinImprimir()
+            For Each row As DataRow In devoluciones.Rows
                 numerod = row("numerod")
 
                 Dim DOCHDR As DocumentoVenta
@@ -427,13 +427,13 @@ Partial Public Class Service1
                 Dim descpor As Decimal
                 ' Same percentage and zero-Monto rule as for invoices above.
                 descpor = If(DOCHDR.Monto = 0, 0, DOCHDR.Descto1 * 100 / DOCHDR.Monto)
-                Dim litFiscalFile As String
+                Dim extension As String
                 ' Same extension rule as for invoices, so an invoice and a return with the same
                 ' NroUnicoTrans prefix target the same file, and only the first is written.
-                litFiscalFile = "0" & Left(DOCHDR.NroUnicoTrans, 2)
-                If archivosEscritos.Contains(litFiscalFile) Then Continue For
-                archivosEscritos.Add(litFiscalFile)
-                If EscribirTXTFiscal(My.Settings.RutaFiscal, litFiscalFile, numerod, DOCHDR.Descrip, DOCHDR.Direc1, DOCHDR.Direc2, DOCHDR.Telef, DOCHDR.ID3, ITEMDOC, DOCHDR.MtoTotal, DOCHDR.Monto, DOCHDR.CancelT, DOCHDR.Credito, DOCHDR.CodUbic, DOCHDR.CodUsua, DOCHDR.CodVend, DOCHDR.OrdenC, DOCHDR.Notas1, DOCHDR.Notas2, DOCHDR.Notas3, descpor, DOCHDR.Descto1, DOCHDR.MtoTax, "B", DOCHDR.NumeroR) = 1 Then
+                extension = "0" & Left(DOCHDR.NroUnicoTrans, 2)
+                If archivosEscritos.Contains(extension) Then Continue For
+                archivosEscritos.Add(extension)
+                If EscribirTXTFiscal(My.Settings.RutaFiscal, extension, numerod, DOCHDR.Descrip, DOCHDR.Direc1, DOCHDR.Direc2, DOCHDR.Telef, DOCHDR.ID3, ITEMDOC, DOCHDR.MtoTotal, DOCHDR.Monto, DOCHDR.CancelT, DOCHDR.Credito, DOCHDR.CodUbic, DOCHDR.CodUsua, DOCHDR.CodVend, DOCHDR.OrdenC, DOCHDR.Notas1, DOCHDR.Notas2, DOCHDR.Notas3, descpor, DOCHDR.Descto1, DOCHDR.MtoTax, "B", DOCHDR.NumeroR) = 1 Then
                     EventLog1.WriteEntry("Devolución: " & numerod & " enviada")
                 End If
             Next
@@ -450,9 +450,9 @@ Partial Public Class Service1
 
         Dim status As Integer
         status = 0
-        Dim namefile As String = "enterp." & extension
+        Dim nombreArchivo As String = "enterp." & extension
         Dim ruta As String
-        ruta = Path.Combine(rutafiscal, namefile)
+        ruta = Path.Combine(rutafiscal, nombreArchivo)
 
         Dim Text As String = ""
         ' Any exception inside the Using is caught below and the writer is closed. The file keeps
@@ -607,38 +607,38 @@ Partial Public Class Service1
         ' ToString("0.00") rounds to two places and uses the process's current culture. The
         ' decimal separator therefore follows the service account's regional settings.
         Dim valorStr As String = valor.ToString("0.00")
-        Dim relleno2 = ""
+        Dim cadenaRelleno = ""
         ' Len minus the separator and two decimals gives the integer part's length, including any
         ' minus sign. "-5.00" counts 2.
-        Dim longitudRelleno As Integer = Len(valorStr) - 3
+        Dim longitudEnteros As Integer = Len(valorStr) - 3
         ' This adds enteros minus that length in pad characters, and none if the integer part is
         ' already wider. With enteros 16, 1234.5 becomes 12 spaces and "1234.50".
-        For i = longitudRelleno To (enteros - 1)
-            relleno2 = relleno2 & relleno
+        For i = longitudEnteros To (enteros - 1)
+            cadenaRelleno = cadenaRelleno & relleno
         Next
-        Return relleno2 & valorStr
+        Return cadenaRelleno & valorStr
     End Function
     Public Function Rellenar3Decimales(ByVal enteros As Integer, ByVal valor As Decimal, ByVal relleno As String) As String
         ' Three decimals are kept here, with the same culture rule as RellenarDecimales.
         Dim valorStr As String = valor.ToString("0.000")
-        Dim relleno2 = ""
-        Dim longitudRelleno As Integer = Len(valorStr) - 4
+        Dim cadenaRelleno = ""
+        Dim longitudEnteros As Integer = Len(valorStr) - 4
         ' With enteros 4, 2.5 becomes 3 spaces and "2.500".
-        For i = longitudRelleno To (enteros - 1)
-            relleno2 = relleno2 & relleno
+        For i = longitudEnteros To (enteros - 1)
+            cadenaRelleno = cadenaRelleno & relleno
         Next
-        Return relleno2 & valorStr
+        Return cadenaRelleno & valorStr
     End Function
     Public Function RellenarStringDer(ByVal largoRequerido As Integer, ByVal valor As String, ByVal relleno As String) As String
         ' Len(Nothing) is 0 in Visual Basic, so a Nothing value yields only padding.
         Dim longitudValor As Integer = Len(valor)
-        Dim relleno2 = ""
+        Dim cadenaRelleno = ""
         ' This pads on the right up to largoRequerido characters and never truncates. With 11,
         ' "A123" gets 7 spaces.
         For i = longitudValor To (largoRequerido - 1)
-            relleno2 = relleno2 & relleno
+            cadenaRelleno = cadenaRelleno & relleno
         Next
-        Return valor & relleno2
+        Return valor & cadenaRelleno
     End Function
 
     ''' <summary>
@@ -674,11 +674,11 @@ Partial Public Class Service1
     Public Function DatosCabeceraVenta(ByVal numero As String, ByVal tipo As String, ByVal conexion As SqlClient.SqlConnection) As DocumentoVenta
         Dim DOCUMENTO As New DocumentoVenta
 
-        Dim Str As String
+        Dim consulta As String
         ' This is one batch that reads the SAFACT header into output parameters. A SELECT that
         ' assigns variables and matches no row leaves every variable NULL. If several rows match,
         ' the variables keep the values from the last row processed.
-        Str = " " & vbCrLf & vbCrLf & _
+        consulta = " " & vbCrLf & vbCrLf & _
            "SELECT @NroUnico= [NroUnico]" & vbCrLf & _
            ",@NroCtrol= [NroCtrol]" & vbCrLf & _
            ",@CodEsta= [CodEsta]" & vbCrLf & _
@@ -763,7 +763,7 @@ Partial Public Class Service1
            "SELECT @NroUnicoCxC = NroUnico from saacxc where tipocxc = '11' and numerod = @Numerod" & vbCrLf & _
            "END" & vbCrLf & vbCrLf
         Dim cmd As SqlCommand
-        cmd = New SqlCommand(Str, conexion)
+        cmd = New SqlCommand(consulta, conexion)
 
         With cmd.Parameters
             .Add(New SqlParameter("@Numerod", SqlDbType.NVarChar)).Value = numero
